@@ -138,6 +138,7 @@ Public Class ExcelXML
       ' The source file is saved below with ten added columns, so a second run would append them
       ' again. The household-order list marks that this was already done.
       If My.Computer.FileSystem.FileExists(orderPath) Then
+         wb.Dispose()
          Exit Sub
       End If
 

@@ -23,7 +23,7 @@ Module Kansuji
             For i = 1 To Len(NumStr) Step 4
                 numPart = Mid(NumStr, i, 4)
                 ' All-zero groups are skipped, so 100000000 becomes 一億 rather than 一億万.
-                If numPart > 0 Then Num2Kanji = Num2Kanji4(numPart) & LTrim(Mid(" 万億兆", (i \ 4) + 1, 1)) & Num2Kanji
+                If numPart > 0 Then Num2Kanji = Num2Kanji4(numPart) & LTrim(Mid(" 万億兆京", (i \ 4) + 1, 1)) & Num2Kanji
             Next
         End If
     End Function
@@ -64,6 +64,7 @@ Module Kansuji
         Dim i As Long
         Dim j As Long
         Dim sWk As Long
+        Dim n As Long
         CnvKanjiNum = ""
         If IsNothing(Ad) = True Then Exit Function
         sWk = 1
@@ -71,11 +72,15 @@ Module Kansuji
         For i = 1 To lenS
             If Mid(Ad, i, 1) Like "#" Then
                 CnvKanjiNum += Mid(Ad, sWk, i - sWk)
-                ' Narrowing lets Val read full-width digits. Val reads the digit run starting at
-                ' i.
-                j = Val(Mid(StrConv(Ad, vbNarrow), i))
+                ' The digit run starting at i is n characters long. Only the run is narrowed, so
+                ' Val reads full-width digits, and i moves past all of it.
+                n = 1
+                Do While Mid(Ad, i + n, 1) Like "#"
+                    n += 1
+                Loop
+                j = Val(StrConv(Mid(Ad, i, n), vbNarrow))
                 CnvKanjiNum += (Num2Kanji(j))
-                i += Len(CStr(j))
+                i += n
                 sWk = i
             End If
         Next

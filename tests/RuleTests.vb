@@ -15,6 +15,9 @@ Public Class RuleTests
    Public Sub CnvKanjiNumTurnsDigitRunsInText()
       Assert.Equal("令和六年十二月", Kansuji.CnvKanjiNum("令和6年12月"))
       Assert.Equal("令和六年十二月", Kansuji.CnvKanjiNum("令和６年１２月"))
+      Assert.Equal("九日", Kansuji.CnvKanjiNum("09日"))
+      Assert.Equal("一.五", Kansuji.CnvKanjiNum("1.5"))
+      Assert.Equal("ガ十二年", Kansuji.CnvKanjiNum("ガ12年"))
    End Sub
 
    <Fact>
