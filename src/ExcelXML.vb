@@ -385,16 +385,16 @@ Public Class ExcelXML
             xx = firstColumn + 1
             ' The first column of a section holds the record name, which prefixes every key of
             ' that row. A name A gives keys "A_" followed by the output name.
-            Dim aaa As String = fieldName(xx - 1).ToString
-            If aaa = "TERM::出力用名称" OrElse
-               aaa = "CHUINTYPE::出力用名称" OrElse
-               aaa = "NENKITYPE::出力用名称" OrElse
-               aaa = "person~Indv_CHUIN::z_ChuinExportName" OrElse
-               aaa = "person~Indv_NENKI::z_NenkiExportName" Then
+            Dim headerName As String = fieldName(xx - 1).ToString
+            If headerName = "TERM::出力用名称" OrElse
+               headerName = "CHUINTYPE::出力用名称" OrElse
+               headerName = "NENKITYPE::出力用名称" OrElse
+               headerName = "person~Indv_CHUIN::z_ChuinExportName" OrElse
+               headerName = "person~Indv_NENKI::z_NenkiExportName" Then
                changeField = ws.Cell(y, xx).Value
                If changeField = "" AndAlso
-                  (aaa = "person~Indv_CHUIN::z_ChuinExportName" OrElse
-                   aaa = "person~Indv_NENKI::z_NenkiExportName") Then
+                  (headerName = "person~Indv_CHUIN::z_ChuinExportName" OrElse
+                   headerName = "person~Indv_NENKI::z_NenkiExportName") Then
                   ' An empty name in a person section ends the rows of this section.
                   Exit For
                ElseIf changeField = "" Then
@@ -408,33 +408,33 @@ Public Class ExcelXML
 
             For xx = xx To lastColumn
 
-               aaa = fieldName(xx - 1).ToString
+               headerName = fieldName(xx - 1).ToString
 
                Select Case True
                   ' Ends the section at the first column whose header lacks its prefix. 通常 ends at
                   ' the first column that belongs to any other section.
                   Case tgField = ExcelXML.FiledName.設定 AndAlso
-                        Not aaa.StartsWith("SETTING::"),
+                        Not headerName.StartsWith("SETTING::"),
                        tgField = ExcelXML.FiledName.用語 AndAlso
-                        Not aaa.StartsWith("TERM::"),
+                        Not headerName.StartsWith("TERM::"),
                        tgField = ExcelXML.FiledName.中陰タイプ AndAlso
-                        Not aaa.StartsWith("CHUINTYPE::"),
+                        Not headerName.StartsWith("CHUINTYPE::"),
                        tgField = ExcelXML.FiledName.中陰 AndAlso
-                        Not aaa.StartsWith("person~Indv_CHUIN::"),
+                        Not headerName.StartsWith("person~Indv_CHUIN::"),
                        tgField = ExcelXML.FiledName.年忌タイプ AndAlso
-                        Not aaa.StartsWith("NENKITYPE::"),
+                        Not headerName.StartsWith("NENKITYPE::"),
                        tgField = ExcelXML.FiledName.通常 AndAlso
-                        (aaa.StartsWith("SETTING::") OrElse
-                         aaa.StartsWith("TERM::") OrElse
-                         aaa.StartsWith("CHUINTYPE::") OrElse
-                         aaa.StartsWith("person~Indv_CHUIN::") OrElse
-                         aaa.StartsWith("NENKITYPE::"))
+                        (headerName.StartsWith("SETTING::") OrElse
+                         headerName.StartsWith("TERM::") OrElse
+                         headerName.StartsWith("CHUINTYPE::") OrElse
+                         headerName.StartsWith("person~Indv_CHUIN::") OrElse
+                         headerName.StartsWith("NENKITYPE::"))
                      restSection = True
                      Exit For
                   Case Else
-                     If aaa <> "TERM::出力用名称" AndAlso
-                        aaa <> "CHUINTYPE::出力用名称" AndAlso
-                        aaa <> "NENKITYPE::出力用名称" Then
+                     If headerName <> "TERM::出力用名称" AndAlso
+                        headerName <> "CHUINTYPE::出力用名称" AndAlso
+                        headerName <> "NENKITYPE::出力用名称" Then
                         ' Shared dictionary. Keys from all sections and rows collect here.
                         Dim dc As Dictionary(Of String, String) = Form1.GoenDic
                         Dim han As String = ""
