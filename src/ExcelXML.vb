@@ -157,13 +157,13 @@ Public Class ExcelXML
       Dim xKeyDay As Integer
       Dim xKeyDayWareki As Integer
 
-      Dim han As String
+      Dim outputName As String
       For x As Integer = 1 To lc
-         han = ""
+         outputName = ""
          ' Headers are renamed through the term table first, so the names matched below are the
          ' output names.
-         If 用語変換表.TryGetValue(CStr(ws.Cell(y, x).Value), han) Then
-            ws.Cell(y, x).Value = han
+         If 用語変換表.TryGetValue(CStr(ws.Cell(y, x).Value), outputName) Then
+            ws.Cell(y, x).Value = outputName
          End If
          If ws.Cell(y, x).Value = "年忌_Order" Then
             xOrder = x
@@ -437,13 +437,13 @@ Public Class ExcelXML
                         headerName <> "NENKITYPE::出力用名称" Then
                         ' Shared dictionary. Keys from all sections and rows collect here.
                         Dim dc As Dictionary(Of String, String) = Form1.GoenDic
-                        Dim han As String = ""
+                        Dim outputName As String = ""
                         Dim val As String = ws.Cell(y, xx).Value
-                        If 用語変換表.TryGetValue(fieldName(xx - 1).ToString, han) Then
+                        If 用語変換表.TryGetValue(fieldName(xx - 1).ToString, outputName) Then
                            Try
                               ' "TERM用語" stores the value under the record name itself, plus
                               ' derived keys for some names.
-                              If han = "TERM用語" Then
+                              If outputName = "TERM用語" Then
                                  '会員種別の場合の対応で両方もつ
                                  Dim ff As String = Left(changeField, Len(changeField) - 1)
                                  ' dc.Add raises on a duplicate key. The catch leaves the first
@@ -469,19 +469,19 @@ Public Class ExcelXML
                                     dc.Add("FAX_漢数字", Kansuji.Num2KanjiNum2(val))
                                  End If
                               Else
-                                 If han <> "逮夜" Then
-                                    dc.Add(changeField & han, val)
+                                 If outputName <> "逮夜" Then
+                                    dc.Add(changeField & outputName, val)
                                  Else
                                     ' The cell holds "1" for 逮夜. Any other value stores an empty
                                     ' string.
-                                    dc.Add(changeField & han, If(val = "1", "逮夜", ""))
+                                    dc.Add(changeField & outputName, If(val = "1", "逮夜", ""))
                                  End If
                               End If
                            Catch ex As Exception
                            End Try
                         End If
 
-                        If han = "和暦_日付" Then
+                        If outputName = "和暦_日付" Then
                            Dim era, nen, tuki, hi As String
                            era = ""
                            nen = ""
@@ -503,25 +503,25 @@ Public Class ExcelXML
                               dc.Add(changeField & "和暦_漢数字_日", Kansuji.CnvKanjiNum(hi))
                            Catch ex As Exception
                            End Try
-                        ElseIf han = "享年" Then
+                        ElseIf outputName = "享年" Then
                            dc.Add(changeField & "享年_漢数字", Kansuji.CnvKanjiNum(val))
-                        ElseIf han = "没時_満年齢" Then
+                        ElseIf outputName = "没時_満年齢" Then
                            dc.Add(changeField & "没時_満年齢_漢数字", Kansuji.CnvKanjiNum(val))
-                        ElseIf han = "和暦_生_年_数値" Then
+                        ElseIf outputName = "和暦_生_年_数値" Then
                            dc.Add(changeField & "和暦_漢数字_生_年", If(val = "1", "元年", Set年月日(Kansuji.CnvKanjiNum(val), "年")))
                            dc.Add(changeField & "和暦_生_年", If(val = "1", "元", val))
-                        ElseIf han = "和暦_生_月" Then
+                        ElseIf outputName = "和暦_生_月" Then
                            dc.Add(changeField & "和暦_漢数字_生_月", Set年月日(Kansuji.CnvKanjiNum(val), "月"))
-                        ElseIf han = "和暦_生_日" Then
+                        ElseIf outputName = "和暦_生_日" Then
                            dc.Add(changeField & "和暦_漢数字_生_日", Set年月日(Kansuji.CnvKanjiNum(val), "日"))
-                        ElseIf han = "和暦_没_年_数値" Then
+                        ElseIf outputName = "和暦_没_年_数値" Then
                            dc.Add(changeField & "和暦_漢数字_没_年", If(val = "1", "元年", Set年月日(Kansuji.CnvKanjiNum(val), "年")))
                            dc.Add(changeField & "和暦_没_年", If(val = "1", "元", val))
-                        ElseIf han = "和暦_没_月" Then
+                        ElseIf outputName = "和暦_没_月" Then
                            dc.Add(changeField & "和暦_漢数字_没_月", Set年月日(Kansuji.CnvKanjiNum(val), "月"))
-                        ElseIf han = "和暦_没_日" Then
+                        ElseIf outputName = "和暦_没_日" Then
                            dc.Add(changeField & "和暦_漢数字_没_日", Set年月日(Kansuji.CnvKanjiNum(val), "日"))
-                        ElseIf han = "口座記号" Then
+                        ElseIf outputName = "口座記号" Then
                            ' Right-aligns to six characters, one per box. "1234" gives N1 and N2
                            ' as spaces and N3 to N6 as "1", "2", "3", "4". A longer value keeps
                            ' its last six characters.
@@ -532,7 +532,7 @@ Public Class ExcelXML
                            dc.Add("N4", Mid(s, 4, 1))
                            dc.Add("N5", Mid(s, 5, 1))
                            dc.Add("N6", Mid(s, 6, 1))
-                        ElseIf han = "口座番号" Then
+                        ElseIf outputName = "口座番号" Then
                            ' Same for seven places, N7 to N13.
                            Dim s As String = Right("       " & val, 7)
                            dc.Add("N7", Mid(s, 1, 1))
