@@ -94,7 +94,7 @@ Module Kansuji
     ''' <remarks>'〇一二三四五六七八九に置き換える</remarks>
     Public Function Num2KanjiNum(s As String) As String
         Dim i As Integer
-        Dim flag As Integer
+        Dim position As Integer
         Num2KanjiNum = ""
         If IsNothing(s) Then Exit Function
 
@@ -102,9 +102,9 @@ Module Kansuji
 
         For i = 1 To Len(s)
             ' Hyphens become full-width －. Num2KanjiNum2 leaves them as they are.
-            flag = InStr(1, "0123456789-", Mid(s, i, 1), vbTextCompare)
-            If flag > 0 Then
-                Mid(Num2KanjiNum, i, 1) = Mid("〇一二三四五六七八九－", flag, 1)
+            position = InStr(1, "0123456789-", Mid(s, i, 1), vbTextCompare)
+            If position > 0 Then
+                Mid(Num2KanjiNum, i, 1) = Mid("〇一二三四五六七八九－", position, 1)
             End If
         Next
     End Function
@@ -114,16 +114,16 @@ Module Kansuji
     ''' <remarks>'〇一二三四五六七八九に置き換える</remarks>
     Public Function Num2KanjiNum2(s As String) As String
         Dim i As Integer
-        Dim flag As Integer
+        Dim position As Integer
         Num2KanjiNum2 = ""
         If IsNothing(s) Then Exit Function
 
         Num2KanjiNum2 = s
 
         For i = 1 To Len(s)
-            flag = InStr(1, "0123456789", Mid(s, i, 1), vbTextCompare)
-            If flag > 0 Then
-                Mid(Num2KanjiNum2, i, 1) = Mid("〇一二三四五六七八九", flag, 1)
+            position = InStr(1, "0123456789", Mid(s, i, 1), vbTextCompare)
+            If position > 0 Then
+                Mid(Num2KanjiNum2, i, 1) = Mid("〇一二三四五六七八九", position, 1)
             End If
         Next
     End Function
