@@ -60,7 +60,6 @@ Public Class ExcelXML
       ws = wb.Worksheets(0)
 
       'フィールド名の配列に列名を格納する
-      Dim lr As Integer = ws.LastRowUsed.RowNumber()
       Dim lc As Integer = ws.LastColumnUsed.ColumnNumber()
 
       Dim r As Integer = 1
@@ -100,7 +99,6 @@ Public Class ExcelXML
       ws = wb.Worksheets(0)
 
       'フィールド名の配列に列名を格納する
-      Dim lr As Integer = ws.LastRowUsed.RowNumber()
       Dim lc As Integer = ws.LastColumnUsed.ColumnNumber()
 
       Dim r As Integer = 1
@@ -146,7 +144,6 @@ Public Class ExcelXML
       ws = wb.Worksheets(0)
 
       'フィールド名の配列に列名を格納する
-      Dim lr As Integer = ws.LastRowUsed.RowNumber()
       Dim lc As Integer = ws.LastColumnUsed.ColumnNumber()
 
       Dim y As Integer = 1
@@ -296,7 +293,6 @@ Public Class ExcelXML
       If s <> "" Then
          Set年月日 = s & addS
       End If
-      Set年月日 = Set年月日
    End Function
 
    Public Sub SetWarekiVal(ByVal wareki As String, ByRef era As String, ByRef nen As String, ByRef tuki As String, ByRef hi As String)
