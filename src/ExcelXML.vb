@@ -562,7 +562,7 @@ Public Class ExcelXML
    ''' against row 2. It stops at the first empty cell in that column, so a record with an empty key
    ''' ends the grouping there.
    ''' </summary>
-   Public Function InsertBlankRow(ByRef ws As IXLWorksheet, ByVal Column基準 As Integer)
+   Public Sub InsertBlankRow(ByRef ws As IXLWorksheet, ByVal Column基準 As Integer)
       Dim ss As String = ws.Cell(2, Column基準).Value
       Dim x As Integer = 3
       'データの存在する最終行まで処理
@@ -577,6 +577,6 @@ Public Class ExcelXML
             x = x + 1
          End If
       Loop
-   End Function
+   End Sub
 
 End Class
